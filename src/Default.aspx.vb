@@ -135,7 +135,7 @@ ErrHandler:
         RemoveTempImageFiles(Me, "./TEMP")
     End Sub
 
-    Private Sub FullExtent_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub FullExtent_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FullExtent.Click
         map.ZoomFull()
     End Sub
 
@@ -258,6 +258,8 @@ ErrHandler:
 
         ' Get the layer
         Layer = Map.Layer("SelStops")
+        ' The stops layer is there only when STOPFound added it.
+        If Layer Is Nothing Then Exit Sub
         Layer.Symbol.PointStyle = AspMap.PointStyle.miPointStyleCircle
         Layer.Symbol.Size = 16
         Layer.Symbol.FillColor = RGB(255, 0, 0)

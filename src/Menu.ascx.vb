@@ -37,4 +37,9 @@ Partial Class Menu
         ' Default.aspx is resolved relative to the hosting page, the same way as Search2.aspx.
         Response.Redirect("Default.aspx")
     End Sub
+
+    Private Sub LogOutBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LogOutBtn.Click
+        Session.Abandon()
+        Response.Redirect("Default.aspx")
+    End Sub
 End Class

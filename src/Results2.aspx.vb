@@ -165,7 +165,7 @@ PROC_ERR:
 
         dr = Nothing
 PROC_EXIT:
-        strresults &= "<p><a href=default.aspx?APN=" & Server.UrlEncode(APN) & "&ADDR_GG_SCHOOL=" & ADDR_GG_SCHOOL_ID & "> Map Address </a>"
+        strresults &= "<p><a href=Default.aspx?APN=" & Server.UrlEncode(APN) & "&ADDR_GG_SCHOOL=" & ADDR_GG_SCHOOL_ID & "> Map Address </a>"
 
 PROC_ERR:
         d = Nothing
