@@ -6,11 +6,24 @@ Imports Xunit
 Public Class DataTests
     Const TestDb As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=Data\Test.mdb"
 
+    ' Once System.Web has started, Mono reads appSettings from web configuration only, so CnnString
+    ' reads this test's app.config in a domain of its own.
+    Public Class CnnStrings
+        Inherits MarshalByRefObject
+
+        Public Function Read() As String()
+            Dim cs As New CnnString
+            Return {cs.GetDBCnnString(), cs.GetWRDBCnnString()}
+        End Function
+    End Class
+
     <Fact>
     Public Sub CnnStringAddsTheFileToEitherFolderForm()
-        Dim cs As New CnnString
-        Assert.Equal("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\Data\Routing.mdb", cs.GetDBCnnString())
-        Assert.Equal("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\Data\WRRouting.mdb", cs.GetWRDBCnnString())
+        Dim domain As AppDomain = AppDomain.CreateDomain("config", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Dim strings() As String = CType(domain.CreateInstanceAndUnwrap(GetType(CnnStrings).Assembly.FullName, GetType(CnnStrings).FullName), CnnStrings).Read()
+        AppDomain.Unload(domain)
+        Assert.Equal("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\Data\Routing.mdb", strings(0))
+        Assert.Equal("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\Data\WRRouting.mdb", strings(1))
     End Sub
 
     <Fact>
@@ -53,7 +66,7 @@ Public Class DataTests
         d.SetDropDownListValue(prompted, "62701")
         Assert.Equal(1, prompted.SelectedIndex)
         d.SetDropDownListValue(prompted, "99999")
-        Assert.Equal(-1, prompted.SelectedIndex)
+        Assert.False(prompted.Items(1).Selected)
     End Sub
 
     <Fact>

@@ -62,7 +62,7 @@ Public Class PageTests
         Dim images = Regex.Matches(page, "src=""\./TEMP/(temp_\w+\.gif)""")
         Assert.Equal(2, images.Count)
         For Each image As Match In images
-            b.Open("TEMP/" & image.Groups(1).Value)
+            b.Open("/TEMP/" & image.Groups(1).Value)
             Assert.StartsWith("GIF8", b.Page)
         Next
         Assert.False(File.Exists(old))
@@ -100,7 +100,7 @@ Public Class PageTests
     Public Sub AddressOpensZoomedWithStopsAndBadSchoolIdShowsTheError()
         Dim b As New Browser(site)
         b.Open("Search2.aspx")
-        Dim legendHeight As String = "<input type=""image"" name=""LegendImage"" id=""LegendImage"" src=""[^""]*"" width=""\d+"" height=""(\d+)"""
+        Dim legendHeight As String = "id=""LegendImage""[^>]*height=""(\d+)"""
         Dim plain As Integer = Regex.Match(b.Open("Default.aspx"), legendHeight).Groups(1).Value
         Dim page As String = b.Open("Default.aspx?APN=101-001&ADDR_GG_SCHOOL=1")
         Assert.DoesNotContain("Error in Procedure", page)

@@ -7,6 +7,10 @@ Imports System.Text.RegularExpressions
 Imports System.Web
 Imports Xunit
 
+' Tests run one at a time: under Mono, test classes that start System.Web and read configuration
+' in parallel have failed at random.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' The site started with the README's start command on a free loopback port, stopped at the end.
 Public Class Site
     Implements IDisposable
@@ -28,7 +32,7 @@ Public Class Site
         server = Process.Start(New ProcessStartInfo("bash", "start.sh " & port) With {.WorkingDirectory = Root, .UseShellExecute = False})
         For i As Integer = 1 To 240
             Try
-                New Browser(Me).Open("Search2.aspx")
+                Call New Browser(Me).Open("Search2.aspx")
                 Exit Sub
             Catch ex As WebException
                 Threading.Thread.Sleep(500)
@@ -65,16 +69,19 @@ Public Class Browser
 
     ' Posts the current page's form; each field is "Name=value", Name being a control's id.
     Public Function Post(ByVal ParamArray fields() As String) As String
-        Dim body As New StringBuilder
-        For Each m As Match In Regex.Matches(Page, "<input type=""hidden"" name=""([^""]*)"" id=""[^""]*"" value=""([^""]*)""")
-            body.Append(m.Groups(1).Value & "=" & HttpUtility.UrlEncode(HttpUtility.HtmlDecode(m.Groups(2).Value)) & "&")
+        Dim form As New Dictionary(Of String, String)
+        ' As a browser does: the hidden fields, the checked radio buttons and the selected options.
+        For Each m As Match In Regex.Matches(Page, "<input type=""hidden"" name=""([^""]*)"" id=""[^""]*"" value=""([^""]*)""|type=""radio"" name=""([^""]*)"" value=""([^""]*)"" checked|<select name=""([^""]*)""[^>]*>\s*(?:<option value[^>]*>[^<]*</option>\s*)*<option selected=""selected"" value=""([^""]*)""")
+            Dim g As Integer = If(m.Groups(1).Success, 1, If(m.Groups(3).Success, 3, 5))
+            form(m.Groups(g).Value) = HttpUtility.HtmlDecode(m.Groups(g + 1).Value)
         Next
         For Each field As String In fields
             Dim pair() As String = field.Split("="c)
             Dim name As String = Regex.Match(Page, "name=""((?:[^""]*\$)?" & Regex.Escape(pair(0)) & ")""").Groups(1).Value
-            body.Append(If(name = "", pair(0), name) & "=" & HttpUtility.UrlEncode(pair(1)) & "&")
+            form(If(name = "", pair(0), name)) = pair(1)
         Next
-        Return Send(Regex.Match(Page, "action=""([^""]*)""").Groups(1).Value.Replace("./", ""), body.ToString())
+        Dim body As String = String.Join("&", form.Select(Function(f) f.Key & "=" & HttpUtility.UrlEncode(f.Value)))
+        Return Send(Regex.Match(Page, "action=""([^""]*)""").Groups(1).Value.Replace("./", ""), body)
     End Function
 
     ' Clicks the map at a pixel with one of the tools.
