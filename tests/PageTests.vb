@@ -72,6 +72,7 @@ Public Class PageTests
     <Fact>
     Public Sub MapToolsChangeTheViewAndFullExtentRestoresIt()
         Dim b As New Browser(site)
+        b.Open("Search2.aspx")
         b.Open("Default.aspx")
         b.ClickMap("ZoomIn", 300, 160)
         Assert.DoesNotContain("Transportation Information", b.ClickMap("Identify", 75, 141))
