@@ -126,7 +126,7 @@ Public Class MapLibTests
     End Sub
 
     <Fact>
-    Public Sub GetLabelFieldPicksTheGivenOrANameField()
+    Public Sub PageHelpersPickTheLabelFieldAndMeasureDistance()
         Dim page As New WebForm1()
         Dim parcels = NewMap().Layer("parcel200s")
         Dim rs = parcels.SearchExpression("APN = ""101-001""")
@@ -138,6 +138,8 @@ Public Class MapLibTests
         parcels.AddRelate("APN", New ADODB.Recordset With {.Rows = t}, "APN")
         rs = parcels.SearchExpression("APN = ""101-001""")
         Assert.Equal("SchoolName", page.GetLabelField(rs, ""))
+        ' 600 pixels are the full extent's 4000 feet, an arc of 4000 * 0.3048 m over the earth's radius.
+        Assert.Equal(4000 * 0.3048 / 6371008.8 * 180 / Math.PI, page.GetDistance(NewMap(), 600), 6)
     End Sub
 
 End Class
