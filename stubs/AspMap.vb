@@ -124,12 +124,10 @@ Namespace Global.AspMap
         Public Property Value As Object
     End Class
 
+    ' The blank renderer draws nothing, so what Add gives is kept by its caller alone.
     Public Class Renderer
-        Private ReadOnly _features As New List(Of Feature)
-
         Public Function Add() As Feature
-            Add = New Feature
-            _features.Add(Add)
+            Return New Feature
         End Function
     End Class
 
@@ -140,12 +138,10 @@ Namespace Global.AspMap
         Public Property Font As New Font
     End Class
 
+    ' The blank renderer draws nothing, so what Add gives is kept by its caller alone.
     Public Class Callouts
-        Private ReadOnly _callouts As New List(Of Callout)
-
         Public Function Add() As Callout
-            Add = New Callout
-            _callouts.Add(Add)
+            Return New Callout
         End Function
     End Class
 
