@@ -1,7 +1,8 @@
 ' Stand-in for System.Data.OleDb and the Jet 4.0 engine, which Mono does not have: just the members
 ' that Data.vb and the ADODB stand-in call, doing their work over SQLite (Mono.Data.Sqlite).
 ' A database X.mdb is a SQLite file, built from the script X.sql beside it when it doesn't exist yet.
-' Saved queries are kept in the database's table SavedQueries (Name, SQL).
+' Saved queries are kept in the database's table SavedQueries (Name, SQL). SQLite may keep the side
+' files X.mdb-wal and X.mdb-shm beside the database.
 Imports System.Data
 Imports System.Globalization
 Imports System.IO
@@ -23,7 +24,8 @@ Namespace Global.System.Data.OleDb
             ' Jet takes a Windows path; a relative one is read against the application's folder.
             fieldPath = Regex.Match(connectionString, "Data Source=([^;]*)", RegexOptions.IgnoreCase).Groups(1).Value.Trim().Replace("\", "/")
             fieldPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, fieldPath)
-            Sqlite = New SqliteConnection("Data Source=" & fieldPath)
+            ' Write-ahead logging lets one connection write while another still has a reader open, as Jet does.
+            Sqlite = New SqliteConnection("Data Source=" & fieldPath & ";Journal Mode=WAL")
         End Sub
 
         Public Sub Open()

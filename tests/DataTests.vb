@@ -49,7 +49,11 @@ Public Class DataTests
         Assert.False(dr.Read())
         dr.Close()
         Assert.Equal(2, d.GetDataTable("SELECT * FROM Things").Rows.Count)
+        ' A write goes through while a reader on the same database is still open, as with Jet.
+        dr = d.GetDataReader("SELECT Name FROM Things")
+        Assert.True(dr.Read())
         Assert.Equal(1, d.ExecuteNonQuery("UPDATE Things SET Num = 42 WHERE Name = 'full'"))
+        dr.Close()
     End Sub
 
     <Fact>
