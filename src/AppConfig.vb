@@ -53,6 +53,7 @@ Public Class AppConfig
                 End If
                 If Not dr.IsDBNull(6) Then fieldDistrictBanner = fieldDistrictBanner & "<br>" & dr.GetStr(6)
             End If
+            dr.Close()
         End If
     End Function
 

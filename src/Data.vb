@@ -195,12 +195,15 @@ Public Class Data
                     " ORDER BY " & OrderField
         dr = GetOleDbDataReader(sqlstr)
 
-        Do While (dr.Read())
-            ' Column 0 becomes the item text and column 1 the value. Items are appended after any
-            ' the list already holds.
-            ctrl.Items.Add(New ListItem(dr(0), dr(1)))
-        Loop
-        dr.Close()
+        Try
+            Do While (dr.Read())
+                ' Column 0 becomes the item text and column 1 the value. Items are appended after any
+                ' the list already holds.
+                ctrl.Items.Add(New ListItem(dr(0), dr(1)))
+            Loop
+        Finally
+            dr.Close()
+        End Try
         dr = Nothing
 
     End Function
@@ -276,7 +279,11 @@ Public Class Data
         Dim cmd As OleDbCommand
 
         cmd = New OleDbCommand(sql, Me.GetConnection())
-        ExecuteNonQuery = cmd.ExecuteNonQuery()
+        Try
+            ExecuteNonQuery = cmd.ExecuteNonQuery()
+        Finally
+            cmd.Connection.Close()
+        End Try
 
     End Function
 
@@ -309,8 +316,8 @@ Public Class Data
     '''     Execute a stored procedure and return the DataReader object.
     ''' </summary>
     Public Function spExecReader(ByVal sql As String, ByVal params() As CmdParam) As DataReader
-        ' Any failure, including a Nothing params array, is caught and the method returns Nothing.
-        ' Callers must check for Nothing.
+        ' Any failure, including a Nothing params array, is caught, the connection closed, and the
+        ' method returns Nothing. Callers must check for Nothing.
         Dim cmd As OleDbCommand
         Dim param As CmdParam
         Dim rv As DataReader
@@ -330,7 +337,7 @@ Public Class Data
 
             rv = New DataReader(cmd.ExecuteReader(CommandBehavior.CloseConnection))
         Catch ex
-
+            If Not cmd Is Nothing Then cmd.Connection.Close()
         Finally
             spExecReader = rv
         End Try
@@ -340,12 +347,17 @@ Public Class Data
     'Convert a sql string into a Data Table.
     Public Function GetDataTable(ByVal sqlStr As String) As DataTable
         ' Create an OleDbDataAdapter to execute the SQLstring.
-        Dim da As OleDbDataAdapter = New OleDbDataAdapter(sqlStr, GetConnection())
+        Dim cnn As OleDbConnection = GetConnection()
+        Dim da As OleDbDataAdapter = New OleDbDataAdapter(sqlStr, cnn)
 
         ' Create a DataTable object to hold the data returned by the adapter's Fill method.
         Dim dt As DataTable = New DataTable()
         ' Fill loads every row into memory, so the table can be used after the reader is gone.
-        da.Fill(dt)
+        Try
+            da.Fill(dt)
+        Finally
+            cnn.Close()
+        End Try
         GetDataTable = dt
     End Function
 

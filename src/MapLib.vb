@@ -220,10 +220,10 @@ Module MapLib
                 Exit Function
         End Select
 
-        If (nColor >= UBound(color)) Then
-            ' Large indexes wrap by UBound, not by the array length. Example: pastel has UBound
-            ' 19, so nColor 25 gives 25 - 19*1 = 6.
-            nIndex = nColor - (UBound(color) * Int(nColor / UBound(color)))
+        If (nColor > UBound(color)) Then
+            ' Large indexes wrap by the array length. Example: pastel has 20 colours, so nColor 25
+            ' gives 25 - 20*1 = 5.
+            nIndex = nColor - ((UBound(color) + 1) * Int(nColor / (UBound(color) + 1)))
         Else
             nIndex = nColor
         End If

@@ -87,8 +87,11 @@ Namespace Global.System.Data.OleDb
             Return New OleDbDataReader(Prepare().ExecuteReader(behavior))
         End Function
 
+        ' A SQLite command left undisposed keeps its connection from closing.
         Public Function ExecuteNonQuery() As Integer
-            Return Prepare().ExecuteNonQuery()
+            Using cmd As SqliteCommand = Prepare()
+                Return cmd.ExecuteNonQuery()
+            End Using
         End Function
 
         ' The SQLite command for Jet's SQL; a stored procedure is the saved query of that name.
@@ -96,9 +99,10 @@ Namespace Global.System.Data.OleDb
         Friend Function Prepare() As SqliteCommand
             Dim sql As String = CommandText
             If CommandType = CommandType.StoredProcedure Then
-                Dim find As New SqliteCommand("SELECT SQL FROM SavedQueries WHERE Name = ?", Connection.Sqlite)
-                find.Parameters.Add(New SqliteParameter With {.Value = CommandText})
-                sql = TryCast(find.ExecuteScalar(), String)
+                Using find As New SqliteCommand("SELECT SQL FROM SavedQueries WHERE Name = ?", Connection.Sqlite)
+                    find.Parameters.Add(New SqliteParameter With {.Value = CommandText})
+                    sql = TryCast(find.ExecuteScalar(), String)
+                End Using
                 If sql Is Nothing Then Throw New InvalidOperationException("No saved query named " & CommandText)
             End If
             Dim cmd As New SqliteCommand(sql.Replace("]![", "].["), Connection.Sqlite)
@@ -177,7 +181,9 @@ Namespace Global.System.Data.OleDb
         End Sub
 
         Public Function Fill(ByVal dataTable As DataTable) As Integer
-            Return New SqliteDataAdapter(fieldCommand.Prepare()).Fill(dataTable)
+            Using cmd As SqliteCommand = fieldCommand.Prepare()
+                Return New SqliteDataAdapter(cmd).Fill(dataTable)
+            End Using
         End Function
     End Class
 

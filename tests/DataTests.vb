@@ -1,4 +1,5 @@
 Imports System.Collections.Specialized
+Imports System.IO
 Imports System.Web.UI.WebControls
 Imports System.Xml
 Imports Xunit
@@ -49,11 +50,15 @@ Public Class DataTests
         Assert.False(dr.Read())
         dr.Close()
         Assert.Equal(2, d.GetDataTable("SELECT * FROM Things").Rows.Count)
+        ' SQLite removes its log once no connection is left open.
+        Dim log As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "Test.mdb-wal")
+        Assert.False(File.Exists(log))
         ' A write goes through while a reader on the same database is still open, as with Jet.
         dr = d.GetDataReader("SELECT Name FROM Things")
         Assert.True(dr.Read())
         Assert.Equal(1, d.ExecuteNonQuery("UPDATE Things SET Num = 42 WHERE Name = 'full'"))
         dr.Close()
+        Assert.False(File.Exists(log))
     End Sub
 
     <Fact>

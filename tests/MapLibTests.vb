@@ -94,13 +94,13 @@ Public Class MapLibTests
     End Sub
 
     <Fact>
-    Public Sub GetColorFromSchemeWrapsByUBound()
+    Public Sub GetColorFromSchemeWrapsByLength()
         Assert.Equal(RGB(165, 211, 148), CInt(GetColorFromScheme("Pastel", 0)))
         Assert.Equal(RGB(222, 199, 173), CInt(GetColorFromScheme("pastel", 18)))
-        Assert.Equal(RGB(147, 199, 222), CInt(GetColorFromScheme("pastel", 25)))
-        Assert.Equal(RGB(165, 211, 148), CInt(GetColorFromScheme("pastel", 19)))
+        Assert.Equal(RGB(206, 219, 156), CInt(GetColorFromScheme("pastel", 25)))
+        Assert.Equal(RGB(173, 174, 214), CInt(GetColorFromScheme("pastel", 19)))
         Assert.Equal(RGB(255, 115, 0), CInt(GetColorFromScheme("SUMMER", 1)))
-        Assert.Equal(RGB(115, 130, 33), CInt(GetColorFromScheme("summer", 32)))
+        Assert.Equal(RGB(107, 138, 107), CInt(GetColorFromScheme("summer", 32)))
         Assert.Equal(RGB(255, 255, 255), CInt(GetColorFromScheme("winter", 1)))
     End Sub
 
