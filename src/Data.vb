@@ -117,9 +117,9 @@ Public Class DataReader
         End If
     End Function
 
-    Public Function GetBytes(ByVal ordinal As String) As Byte()
+    Public Function GetBytes(ByVal field As String) As Byte()
         ' Unlike the other getters there is no null check, so the column must not be null.
-        GetBytes = CType(fieldDr(ordinal), Byte())
+        GetBytes = CType(fieldDr(field), Byte())
     End Function 'GetBytes
 
     '' Get a date value as a formatted date. If field is null
